@@ -2,7 +2,7 @@ Imports System
 Imports System.IO
 Imports System.Net
 Imports System.Globalization
-Imports ZipLib
+Imports ICSharpCode.SharpZipLib
 Imports Resources
 
 Namespace Updater
