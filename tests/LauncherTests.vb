@@ -49,7 +49,7 @@ Public Class LauncherTests
         End Using
     End Sub
 
-    ' Starts the launcher with the server's version file, and returns it once it has ended.
+    ' Serves the given version file and starts the launcher in the app folder, pointed at the server.
     Private Function RunApp(version As String) As Process
         IO.File.WriteAllText(Path.Combine(serverDir, "tmp"), version)
         Dim info As New ProcessStartInfo("mono", "App.exe") With {.WorkingDirectory = appDir, .UseShellExecute = False}
