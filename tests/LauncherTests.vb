@@ -68,6 +68,13 @@ Public Class LauncherTests
         Return IO.File.ReadAllText(file)
     End Function
 
+    ' Presses Return on the launcher's message box.
+    Private Shared Sub CloseMessageBox()
+        Dim xdotool As Process = Process.Start("timeout", "60 xdotool search --sync --onlyvisible --name ^App$ key Return")
+        xdotool.WaitForExit()
+        Assert.Equal(0, xdotool.ExitCode)
+    End Sub
+
     <Fact>
     Public Sub UpToDateStartsUpdaterWithoutDownloading()
         Dim before As Integer = Directory.GetFileSystemEntries(appDir).Length
@@ -84,6 +91,14 @@ Public Class LauncherTests
     End Sub
 
     <Fact>
+    Public Sub FailedDownloadKeepsAndStartsUpdater()
+        Directory.CreateDirectory(Path.Combine(appDir, "updater.zip"))
+        Dim app As Process = RunApp("2.0")
+        CloseMessageBox()
+        Assert.Equal("0", UpdaterArguments(app))
+    End Sub
+
+    <Fact>
     Public Sub FirstInstallFetchesUpdater()
         IO.File.Delete(Path.Combine(appDir, "updater.exe"))
         Assert.Equal("0", UpdaterArguments(RunApp("1.0")))
@@ -95,11 +110,15 @@ Public Class LauncherTests
         IO.File.Delete(Path.Combine(appDir, "updater.exe"))
         IO.File.Delete(Path.Combine(serverDir, "www.microsoft.com"))
         Dim app As Process = RunApp("1.0")
-        Dim xdotool As Process = Process.Start("timeout", "60 xdotool search --sync --onlyvisible --name ^App$ key Return")
-        xdotool.WaitForExit()
-        Assert.Equal(0, xdotool.ExitCode)
+        CloseMessageBox()
         Assert.True(app.WaitForExit(60000))
         Assert.False(IO.File.Exists(Path.Combine(appDir, "updater.exe")))
+    End Sub
+
+    <Fact>
+    Public Sub OfflineWithUpdaterStartsIt()
+        IO.File.Delete(Path.Combine(serverDir, "www.microsoft.com"))
+        Assert.Equal("0", UpdaterArguments(RunApp("1.0")))
     End Sub
 
     <Fact>

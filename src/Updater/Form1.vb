@@ -11,7 +11,7 @@ Public Class Form1
         InitializeComponent()
     End Sub
 
-    Dim update_filename As String = "updater.exe"
+    Dim update_filename As String = Path.Combine(Application.StartupPath, "updater.exe")
     Dim updatepackage_filename As String = "updater.zip"
     Dim tempfilenamev As String = "tmp"
 
@@ -77,6 +77,9 @@ Public Class Form1
             ElseIf (internetOK = False And updaterexistsnow = False) Or (updaterexistsnow = False And versiyonok = False) Then
                 MsgBox("İnternet bağlantısını kontrol ediniz ve programı yeniden başlatınız.", vbInformation)
                 End
+            Else
+                Process.Start(update_filename, updatestartargs)
+                End
             End If
 
         Catch ex As Exception
@@ -105,6 +108,7 @@ Public Class Form1
     Private Sub wcZip_DownloadFileCompleted(ByVal sender As Object, _
     ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles wcZip.DownloadFileCompleted
         Try
+            If e.Error IsNot Nothing Then Throw e.Error
             Label1.Text = "Kuruluyor."
 
             Dim updatefileexists As Boolean = File.Exists(update_filename)
@@ -113,7 +117,8 @@ Public Class Form1
                 File.Delete(update_filename)
             End If
 
-            DosyaUnziple(updatepackage_filename, Application.StartupPath)
+            Dim sonuc As String = DosyaUnziple(updatepackage_filename, Application.StartupPath)
+            If sonuc <> "Unpacked OK..." Then Throw New Exception(sonuc)
 
             Dim packageexists As Boolean = File.Exists(updatepackage_filename)
 
@@ -122,7 +127,7 @@ Public Class Form1
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, vbInformation)
         Finally
             Dim updatefileexists2 As Boolean = File.Exists(update_filename)
             If (updatefileexists2 = True) Then
@@ -134,11 +139,11 @@ Public Class Form1
 
     Public Function DosyaUnziple(ByVal zipFilename As String, ByVal ExtractDir As String) As String
         Dim sonuc As String = ""
+        Dim ds As FileStream = Nothing
+        Dim zipinputstream As Zip.ZipInputStream = Nothing
         Try
             Dim kontrol As Integer = 1
 
-            Dim ds As FileStream = Nothing
-            Dim zipinputstream As Zip.ZipInputStream
             Dim zipentry As Zip.ZipEntry
             zipinputstream = New Zip.ZipInputStream(New FileStream(zipFilename, FileMode.Open, FileAccess.Read))
             zipentry = zipinputstream.GetNextEntry()
@@ -170,7 +175,7 @@ Public Class Form1
                 Try
                     zipentry = zipinputstream.GetNextEntry()
                 Catch ex As Exception
-                    zipentry = Nothing
+                    Throw
                 End Try
             End While
 
@@ -184,7 +189,8 @@ Public Class Form1
             End If
             Return "Unpacked OK..."
         Catch ex As Exception
-
+            If Not zipinputstream Is Nothing Then zipinputstream.Close()
+            If (ds Is Nothing) = False Then ds.Close()
             Return ex.Message
         End Try
 
