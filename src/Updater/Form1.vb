@@ -179,6 +179,11 @@ Public Class Form1
                 End Try
             End While
 
+            Return "Unpacked OK..."
+        Catch ex As Exception
+
+            Return ex.Message
+        Finally
             If Not zipinputstream Is Nothing Then
                 zipinputstream.Close()
             End If
@@ -187,11 +192,6 @@ Public Class Form1
             If (ds Is Nothing) = False Then
                 ds.Close()
             End If
-            Return "Unpacked OK..."
-        Catch ex As Exception
-            If Not zipinputstream Is Nothing Then zipinputstream.Close()
-            If (ds Is Nothing) = False Then ds.Close()
-            Return ex.Message
         End Try
 
     End Function
