@@ -138,12 +138,9 @@ Public Class Form1
     End Sub
 
     Public Function DosyaUnziple(ByVal zipFilename As String, ByVal ExtractDir As String) As String
-        Dim sonuc As String = ""
         Dim ds As FileStream = Nothing
         Dim zipinputstream As Zip.ZipInputStream = Nothing
         Try
-            Dim kontrol As Integer = 1
-
             Dim zipentry As Zip.ZipEntry
             zipinputstream = New Zip.ZipInputStream(New FileStream(zipFilename, FileMode.Open, FileAccess.Read))
             zipentry = zipinputstream.GetNextEntry()
@@ -172,11 +169,7 @@ Public Class Form1
                     ds.Close()
                 End If
 
-                Try
-                    zipentry = zipinputstream.GetNextEntry()
-                Catch ex As Exception
-                    Throw
-                End Try
+                zipentry = zipinputstream.GetNextEntry()
             End While
 
             Return "Unpacked OK..."
