@@ -111,26 +111,21 @@ Public Class Form1
             If e.Error IsNot Nothing Then Throw e.Error
             Label1.Text = "Kuruluyor."
 
-            Dim updatefileexists As Boolean = File.Exists(update_filename)
-
-            If (updatefileexists = True) Then
+            If File.Exists(update_filename) Then
                 File.Delete(update_filename)
             End If
 
             Dim sonuc As String = DosyaUnziple(updatepackage_filename, Application.StartupPath)
             If sonuc <> "Unpacked OK..." Then Throw New Exception(sonuc)
 
-            Dim packageexists As Boolean = File.Exists(updatepackage_filename)
-
-            If (packageexists = True) Then
+            If File.Exists(updatepackage_filename) Then
                 File.Delete(updatepackage_filename)
             End If
 
         Catch ex As Exception
             MsgBox(ex.Message, vbInformation)
         Finally
-            Dim updatefileexists2 As Boolean = File.Exists(update_filename)
-            If (updatefileexists2 = True) Then
+            If File.Exists(update_filename) Then
                 Process.Start(update_filename, updatestartargs)
             End If
             End
