@@ -27,7 +27,7 @@ Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             Dim internetOK As Boolean = InternetControl()
-            Dim versiyonok As Boolean = versiyon_kontrol(updatepackage_url)
+            Dim updatepackageok As Boolean = versiyon_kontrol(updatepackage_url)
             Dim versionfileok As Boolean = versiyon_kontrol(update_url)
             Dim updaterexistsnow As Boolean = File.Exists(update_filename)
 
@@ -50,7 +50,7 @@ Public Class Form1
 
                 If (version.Split(".")(0) <> VersionInfo.FileMajorPart) Or (version.Split(".")(1) <> VersionInfo.FileMinorPart) Then
 
-                    If (versiyonok = True) Then
+                    If (updatepackageok = True) Then
 
                         Label1.Text = "Güncelleme indiriliyor."
                         ProgressBar1.Visible = True
@@ -67,14 +67,14 @@ Public Class Form1
                 End If
 
 
-            ElseIf internetOK = True And updaterexistsnow = False And versiyonok = True Then
+            ElseIf internetOK = True And updaterexistsnow = False And updatepackageok = True Then
 
 
                 Label1.Text = "Güncelleme indiriliyor."
                 ProgressBar1.Visible = True
                 wcZip.DownloadFileAsync(New Uri(updatepackage_url), updatepackage_filename)
 
-            ElseIf (internetOK = False And updaterexistsnow = False) Or (updaterexistsnow = False And versiyonok = False) Then
+            ElseIf (internetOK = False And updaterexistsnow = False) Or (updaterexistsnow = False And updatepackageok = False) Then
                 MsgBox("İnternet bağlantısını kontrol ediniz ve programı yeniden başlatınız.", vbInformation)
                 End
             Else
