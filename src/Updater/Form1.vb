@@ -22,7 +22,7 @@ Public Class Form1
     Dim updatestartargs As String = " 0"
 
     Dim clocknow As New Stopwatch()
-    Dim speedcalculated As Integer = 0
+    Dim lastbytesreceived As Integer = 0
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
@@ -95,8 +95,8 @@ Public Class Form1
 
 
         clocknow.Stop()
-        Dim downloadspeed As Decimal = ((e.BytesReceived - speedcalculated) / 1024 * 1000) / IIf(clocknow.ElapsedMilliseconds > 0, clocknow.ElapsedMilliseconds, 1)
-        speedcalculated = e.BytesReceived
+        Dim downloadspeed As Decimal = ((e.BytesReceived - lastbytesreceived) / 1024 * 1000) / IIf(clocknow.ElapsedMilliseconds > 0, clocknow.ElapsedMilliseconds, 1)
+        lastbytesreceived = e.BytesReceived
         clocknow.Reset()
         clocknow.Start()
 
