@@ -47,7 +47,7 @@ Partial Class Form1
         '
         'PictureBox1
         '
-        Me.PictureBox1.Image = CType(Global.Resources.ImageResources.GetImage(), System.Drawing.Image)
+        Me.PictureBox1.Image = Global.Resources.ImageResources.GetImage()
         Me.PictureBox1.Location = New System.Drawing.Point(19, 12)
         Me.PictureBox1.Name = "PictureBox1"
         Me.PictureBox1.Size = New System.Drawing.Size(270, 35)

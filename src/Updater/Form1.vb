@@ -102,7 +102,7 @@ Public Class Form1
 
         ProgressBar1.Value = e.ProgressPercentage
 
-        Label1.Text = CInt(e.BytesReceived / 1024).ToString("0.00 KB") & " / " & CInt(e.TotalBytesToReceive / 1024).ToString("0.00 KB") & " [" & e.ProgressPercentage.ToString() & "%] " & downloadspeed.ToString("æ00.00 KB/s") & ""
+        Label1.Text = CInt(e.BytesReceived / 1024).ToString("0.00 KB") & " / " & CInt(e.TotalBytesToReceive / 1024).ToString("0.00 KB") & " [" & e.ProgressPercentage.ToString() & "%] " & downloadspeed.ToString("æ00.00 KB/s")
     End Sub
 
     Private Sub wcZip_DownloadFileCompleted(ByVal sender As Object, _
